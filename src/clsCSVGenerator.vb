@@ -1,0 +1,111 @@
+Imports System.Data
+Imports System.Data.SqlClient
+Imports System.Data.OleDb
+Imports CsvHelper
+Imports System.Text
+Imports System.IO
+
+Public Class clsCSVGenerator
+    Dim dtSource As System.Data.OleDb.OleDbDataReader
+    Dim csvFilePath As String
+    Public Sub New(ByVal dtSourceData As System.Data.OleDb.OleDbDataReader, ByVal csvFileName As String)
+        Try
+            dtSource = dtSourceData
+            csvFilePath = csvFileName
+        Catch ex As Exception
+
+        End Try
+    End Sub
+
+    Public Function doProcess() As Boolean
+        Dim csvBuider As New StringBuilder()
+
+        Try
+
+            Using writer As TextWriter = File.CreateText(csvFilePath)
+                Using csvWriter As New CsvWriter(writer)
+
+
+                    csvWriter.Configuration.Delimiter = ","
+                    csvWriter.Configuration.Encoding = Encoding.UTF8
+                    csvWriter.Configuration.QuoteAllFields = True
+
+                    Using dtSource
+                        Do While dtSource.Read()
+
+                            For i As Int64 = 0 To dtSource.FieldCount - 1
+
+                                If dtSource.GetValue(CInt(i)).GetType.Name = "Byte[]" Then
+
+                                    Dim iColumnIndex As Integer = dtSource.GetOrdinal(dtSource.GetName(CInt(i)))
+                                    Dim iImageSize As Int64 = dtSource.GetBytes(iColumnIndex, 0, Nothing, 0, 0)
+                                    Dim bytBytes(iImageSize) As Byte
+                                    dtSource.GetBytes(iColumnIndex, 0, bytBytes, 0, iImageSize)
+
+                                    csvWriter.WriteField(ByteArrayToString(TrimEnd(bytBytes)), True)
+                                Else
+
+                                    If IsDBNull(dtSource.GetValue(CInt(i))) Then
+                                        csvWriter.WriteField("", False)
+                                    Else
+
+                                        csvWriter.WriteField(CheckData(dtSource.GetValue(CInt(i)).ToString, dtSource.GetValue(CInt(i))))
+                                    End If
+                                End If
+                            Next
+
+
+                            csvWriter.NextRecord()
+                        Loop
+
+                        dtSource.Close()
+
+                    End Using
+                End Using
+            End Using
+
+
+            If File.Exists(csvFilePath) Then
+                Return True
+            Else
+                Return False
+            End If
+
+        Catch ex As Exception
+            Return False
+        Finally
+
+        End Try
+
+
+    End Function
+
+    Public Shared Function TrimEnd(array__1 As Byte()) As Byte()
+        Dim index As Integer = Array.FindLastIndex(array__1, Function(b) b <> 0)
+        Array.Resize(array__1, index + 1)
+        Return array__1
+    End Function
+
+    Public Shared Function ByteArrayToString(ba As Byte()) As String
+        Dim hex As String = BitConverter.ToString(ba)
+        Return "\x" & hex.Replace("-", "")
+    End Function
+
+    Public Function CheckData(data As String, dataType As Object) As String
+
+        Try
+            Dim dateFormat As String = "dd-MMM-yyyy HH:mm:ss"
+            If TypeOf dataType Is Date Then
+                data = CDate(data).ToString(dateFormat)
+            End If
+
+            If data.Contains("System.Byte[]") Then
+                Return ""
+            Else
+                Return data
+            End If
+        Catch ex As Exception
+
+        End Try
+    End Function
+End Class
