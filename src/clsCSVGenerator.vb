@@ -27,7 +27,7 @@ Public Class clsCSVGenerator
 
 
                     csvWriter.Configuration.Delimiter = ","
-                    csvWriter.Configuration.Encoding = Encoding.UTF8
+                    DirectCast(csvWriter.Configuration, CsvHelper.Configuration.Configuration).Encoding = Encoding.UTF8
                     csvWriter.Configuration.QuoteAllFields = True
 
                     Using dtSource

@@ -1,0 +1,14 @@
+Public Class classConnection
+    Dim connectionString As String
+
+    Public Sub New(ByVal connstr As String)
+        connectionString = connstr
+    End Sub
+
+    'Closing the reader closes its connection.
+    Public Function GetDatareader(ByVal query As String, ByVal parameters As Object) As OleDbDataReader
+        Dim cn As New OleDbConnection(connectionString)
+        cn.Open()
+        Return New OleDbCommand(query, cn).ExecuteReader(CommandBehavior.CloseConnection)
+    End Function
+End Class
