@@ -16,7 +16,8 @@ Public Module modSettings
             If line.StartsWith("[") AndAlso line.EndsWith("]") Then
                 section = line.Substring(1, line.Length - 2)
             ElseIf line.Contains("=") Then
-                settings(section & "|" & line.Substring(0, line.IndexOf("=")).Trim()) = line.Substring(line.IndexOf("=") + 1).Trim()
+                Dim pair As String() = line.Split("="c, 2)
+                settings(section & "|" & pair(0).Trim()) = pair(1).Trim()
             End If
         Next
     End Sub
