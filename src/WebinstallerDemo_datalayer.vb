@@ -45,7 +45,7 @@ Public Class WebinstallerDemo_datalayer
                                         "'" & fromdt & "' and " & _
                                         "'" & todate & "' group by MAH_Tran_Desc, mah_tran_flag  UNION  Select 'TRAC' as product, auditlog ,Aud_Remarks,count(aud_seq_id) cnt,min(aud_date) As start_DateTime ,   " & _
                                         "max(aud_date) As end_DateTime from " & TracDb & "..Med_Aud_master where aud_date  between '" & fromdt & "' and '" & todate & "' group by auditlog,Aud_Remarks "
-                ElseIf prdName.ToLower() = "de" Then
+                ElseIf prdName.ToLower() = "de" OrElse prdName.ToLower() = "de6" Then
                     strquery1 = " Select 'DE' as product, aud_remarks MAH_Tran_Desc ,aud_remarks,count(aud_seq_id) cnt,min(aud_date) As start_DateTime,max(aud_date) As end_DateTime from " & PosDb & "..MED_AUD_MASTER where aud_date  between " & _
                                          " '" & fromdt & "'  and " & _
                                        " '" & todate & "' group by aud_remarks, aud_remarks UNION Select 'TRAC' as product, auditlog ,Aud_Remarks,count(aud_seq_id) cnt,min(aud_date) As start_DateTime ," & _
@@ -58,7 +58,7 @@ Public Class WebinstallerDemo_datalayer
                 End If
                 Dim dtSource As System.Data.OleDb.OleDbDataReader = objCn.GetDatareader(strquery1, Nothing)
                 Dim csv As New clsCSVGenerator(dtSource, ExportFilePathwithName)
-                csv.doProcess()
+                If Not csv.doProcess() Then Return False
 
 
             Return True

@@ -5,10 +5,15 @@ Public Class classConnection
         connectionString = connstr
     End Sub
 
-    'Closing the reader closes its connection.
+    'Closing the reader closes its connection; a query that fails closes it at once.
     Public Function GetDatareader(ByVal query As String, ByVal parameters As Object) As OleDbDataReader
         Dim cn As New OleDbConnection(connectionString)
         cn.Open()
-        Return New OleDbCommand(query, cn).ExecuteReader(CommandBehavior.CloseConnection)
+        Try
+            Return New OleDbCommand(query, cn).ExecuteReader(CommandBehavior.CloseConnection)
+        Catch
+            cn.Close()
+            Throw
+        End Try
     End Function
 End Class

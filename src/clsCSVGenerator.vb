@@ -39,10 +39,10 @@ Public Class clsCSVGenerator
 
                                     Dim iColumnIndex As Integer = dtSource.GetOrdinal(dtSource.GetName(CInt(i)))
                                     Dim iImageSize As Int64 = dtSource.GetBytes(iColumnIndex, 0, Nothing, 0, 0)
-                                    Dim bytBytes(iImageSize) As Byte
+                                    Dim bytBytes(iImageSize - 1) As Byte
                                     dtSource.GetBytes(iColumnIndex, 0, bytBytes, 0, iImageSize)
 
-                                    csvWriter.WriteField(ByteArrayToString(TrimEnd(bytBytes)), True)
+                                    csvWriter.WriteField(ByteArrayToString(bytBytes), True)
                                 Else
 
                                     If IsDBNull(dtSource.GetValue(CInt(i))) Then
@@ -74,7 +74,7 @@ Public Class clsCSVGenerator
         Catch ex As Exception
             Return False
         Finally
-
+            If dtSource IsNot Nothing Then dtSource.Close()
         End Try
 
 

@@ -54,16 +54,19 @@ Public Class AuditLogTests
                       "'POS','Void','Card','1','02-Jan-2024 09:00:00','02-Jan-2024 09:00:00'"}.Concat(TracLines), Export(product))
     End Sub
 
-    <Fact>
-    Public Sub DeSummaryGroupsByRemarks()
+    <Theory>
+    <InlineData("DE")>
+    <InlineData("DE6")>
+    Public Sub DeSummaryGroupsByRemarks(product As String)
         Fill("MedAudDBDE.MED_AUD_MASTER(aud_seq_id, aud_tran_type, aud_remarks, aud_date)", "DETracDB.Med_Aud_master")
         Assert.Equal({"'DE','Card','Card','1','02-Jan-2024 09:00:00','02-Jan-2024 09:00:00'",
-                      "'DE','Cash','Cash','2','01-Jan-2024 10:00:00','01-Jan-2024 11:00:00'"}.Concat(TracLines), Export("DE"))
+                      "'DE','Cash','Cash','2','01-Jan-2024 10:00:00','01-Jan-2024 11:00:00'"}.Concat(TracLines), Export(product))
     End Sub
 
     <Fact>
-    Public Sub UnknownProductFails()
+    Public Sub UnknownProductOrUnwritableFileFails()
         Assert.False(dataLayer.getAuditlog("session", csvFile, "XYZ", "2024-01-01", "2024-01-31"))
+        Assert.False(dataLayer.getAuditlog("session", Path.Combine(csvFile, "out.csv"), "RPOS7", "2024-01-01", "2024-01-31"))
     End Sub
 
     <Fact>

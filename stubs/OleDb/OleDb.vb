@@ -15,6 +15,10 @@ Namespace System.Data.OleDb
         Public Sub Open()
             Connection.Open()
         End Sub
+
+        Public Sub Close()
+            Connection.Close()
+        End Sub
     End Class
 
     Public Class OleDbCommand
