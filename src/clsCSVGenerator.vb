@@ -80,10 +80,10 @@ Public Class clsCSVGenerator
 
     End Function
 
-    Public Shared Function TrimEnd(array__1 As Byte()) As Byte()
-        Dim index As Integer = Array.FindLastIndex(array__1, Function(b) b <> 0)
-        Array.Resize(array__1, index + 1)
-        Return array__1
+    Public Shared Function TrimEnd(bytes As Byte()) As Byte()
+        Dim index As Integer = Array.FindLastIndex(bytes, Function(b) b <> 0)
+        Array.Resize(bytes, index + 1)
+        Return bytes
     End Function
 
     Public Shared Function ByteArrayToString(ba As Byte()) As String
