@@ -73,15 +73,15 @@ Public Class WebinstallerDemo_datalayer
         Dim boundary As String = "----------------------------" + DateTime.Now.Ticks.ToString("x")
 
         Dim request = DirectCast(HttpWebRequest.Create(url), HttpWebRequest)
-        request.ContentType = Convert.ToString("multipart/form-data; boundary=") & boundary
+        request.ContentType = "multipart/form-data; boundary=" & boundary
         request.Method = "POST"
         request.KeepAlive = True
         Dim requestStream As Stream = New MemoryStream()
 
-        Dim boundaryBytes As Byte() = Encoding.ASCII.GetBytes(Convert.ToString(vbCr & vbLf & "--") & boundary & vbCr & vbLf)
-        Dim trailer = Encoding.ASCII.GetBytes(Convert.ToString(vbCr & vbLf & "--") & boundary & "--")
+        Dim boundaryBytes As Byte() = Encoding.ASCII.GetBytes(vbCr & vbLf & "--" & boundary & vbCr & vbLf)
+        Dim trailer = Encoding.ASCII.GetBytes(vbCr & vbLf & "--" & boundary & "--")
 
-        Dim boundaryTemplate As String = Convert.ToString(vbCr & vbLf & "--") & boundary & vbCr & vbLf & "Content-Disposition: form-data; name=""{0}"";" & vbCr & vbLf & vbCr & vbLf & "{1}"
+        Dim boundaryTemplate As String = vbCr & vbLf & "--" & boundary & vbCr & vbLf & "Content-Disposition: form-data; name=""{0}"";" & vbCr & vbLf & vbCr & vbLf & "{1}"
 
         If formFields IsNot Nothing Then
             For Each key As String In formFields.Keys
