@@ -33,11 +33,11 @@ Public Class clsCSVGenerator
                     Using dtSource
                         Do While dtSource.Read()
 
-                            For i As Int64 = 0 To dtSource.FieldCount - 1
+                            For i As Integer = 0 To dtSource.FieldCount - 1
 
-                                If dtSource.GetValue(CInt(i)).GetType.Name = "Byte[]" Then
+                                If dtSource.GetValue(i).GetType.Name = "Byte[]" Then
 
-                                    Dim iColumnIndex As Integer = dtSource.GetOrdinal(dtSource.GetName(CInt(i)))
+                                    Dim iColumnIndex As Integer = dtSource.GetOrdinal(dtSource.GetName(i))
                                     Dim iImageSize As Int64 = dtSource.GetBytes(iColumnIndex, 0, Nothing, 0, 0)
                                     Dim bytBytes(iImageSize - 1) As Byte
                                     dtSource.GetBytes(iColumnIndex, 0, bytBytes, 0, iImageSize)
@@ -45,11 +45,11 @@ Public Class clsCSVGenerator
                                     csvWriter.WriteField(ByteArrayToString(bytBytes), True)
                                 Else
 
-                                    If IsDBNull(dtSource.GetValue(CInt(i))) Then
+                                    If IsDBNull(dtSource.GetValue(i)) Then
                                         csvWriter.WriteField("", False)
                                     Else
 
-                                        csvWriter.WriteField(CheckData(dtSource.GetValue(CInt(i)).ToString, dtSource.GetValue(CInt(i))))
+                                        csvWriter.WriteField(CheckData(dtSource.GetValue(i).ToString, dtSource.GetValue(i)))
                                     End If
                                 End If
                             Next
