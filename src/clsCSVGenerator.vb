@@ -18,7 +18,6 @@ Public Class clsCSVGenerator
     End Sub
 
     Public Function doProcess() As Boolean
-        Dim csvBuider As New StringBuilder()
 
         Try
 
